@@ -46,13 +46,13 @@ Module Tests
         Console.WriteLine(If(Ok, "PASS ", "FAIL ") & Name)
     End Sub
 
-    Private Function Field(ByVal Form As RunQuery, ByVal Name As String) As FieldInfo
+    Private Function Field(ByVal Name As String) As FieldInfo
         Return GetType(RunQuery).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance)
     End Function
 
     Private Function Settings(ByVal Form As RunQuery) As String
         Form.GetDbInformation()
-        Return Field(Form, "OrgCount").GetValue(Form) & " " & Field(Form, "ServerIp").GetValue(Form) & " " & Field(Form, "Database").GetValue(Form)
+        Return Field("OrgCount").GetValue(Form) & " " & Field("ServerIp").GetValue(Form) & " " & Field("Database").GetValue(Form)
     End Function
 
     Private Function RegistryOneOrganisation() As Boolean
@@ -122,7 +122,7 @@ Module Tests
             Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(Queries, Files(I))))
             File.WriteAllText(Path.Combine(Queries, Files(I)), Files(I + 1))
         Next
-        Field(Form, "AppPath").SetValue(Form, Home)
+        Field("AppPath").SetValue(Form, Home)
         Form.Connetion(Server, "Shop")
         Form.UpdateQueries("Queries")
         Return File.ReadAllText(Log)
