@@ -28,11 +28,11 @@ Public Class RunQuery
     Private Sub RunQuery_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             AppPath = My.Application.Info.DirectoryPath
-            Username = "<db-user>"
-            Password = "<db-password>"
+            Username = Configuration.ConfigurationManager.AppSettings("Username")
+            Password = Configuration.ConfigurationManager.AppSettings("Password")
             GetDbInformation()
             If OrgCount > 1 Then
-                GetOrgDatabase(ServerIp, "<db-user>", "<db-password>")
+                GetOrgDatabase(ServerIp, Username, Password)
             Else
                 SprDbList.ActiveSheet.Rows.Count = 1
                 SprDbList.ActiveSheet.Cells(0, 0).Text = ServerIp
