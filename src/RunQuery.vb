@@ -270,7 +270,7 @@ Public Class RunQuery
                             ExecuteCmd.ExecuteNonQuery()
                         Catch ex As Exception
                             If ex.Message.Contains("There is already an object named") Then
-                                Str1 = UCase(Str).Replace("CREATE", "ALTER")
+                                Str1 = Replace(Str, "CREATE", "ALTER", , 1, CompareMethod.Text)
                                 ExecuteCmd.CommandText = Str1
                                 ExecuteCmd.Connection = Me.Con
                                 ExecuteCmd.CommandTimeout = 0
@@ -283,7 +283,7 @@ Public Class RunQuery
                                 End Try
 
                             ElseIf ex.Message.Contains("Invalid object name") Then
-                                Str1 = UCase(Str).Replace("ALTER", "CREATE")
+                                Str1 = Replace(Str, "ALTER", "CREATE", , 1, CompareMethod.Text)
                                 ExecuteCmd.CommandText = Str1
                                 ExecuteCmd.Connection = Me.Con
                                 ExecuteCmd.CommandTimeout = 0
@@ -326,7 +326,7 @@ j:
                                 ExecuteCmd.ExecuteNonQuery()
                             Catch ex As Exception
                                 If ex.Message.Contains("There is already an object named") Then
-                                    Str1 = UCase(Str).Replace("CREATE", "ALTER")
+                                    Str1 = Replace(Str, "CREATE", "ALTER", , 1, CompareMethod.Text)
                                     ExecuteCmd.CommandText = Str1
                                     ExecuteCmd.Connection = Me.Con
                                     ExecuteCmd.CommandTimeout = 0
@@ -339,7 +339,7 @@ j:
                                     End Try
 
                                 ElseIf ex.Message.Contains("Invalid object name") Then
-                                    Str1 = UCase(Str).Replace("ALTER", "CREATE")
+                                    Str1 = Replace(Str, "ALTER", "CREATE", , 1, CompareMethod.Text)
                                     ExecuteCmd.CommandText = Str1
                                     ExecuteCmd.Connection = Me.Con
                                     ExecuteCmd.CommandTimeout = 0

@@ -149,9 +149,9 @@ Module Tests
 
     Private Function QueriesRetry() As Boolean
         Scalar("Shop", "create view Existing as select 1 as x")
-        Dim Text As String = UpdateQueries("existing.txt", "create view Existing as select 2 as x", "missing.txt", "alter view Missing as select 3 as x")
+        Dim Text As String = UpdateQueries("existing.txt", "create view Existing as select 'two' as x", "missing.txt", "alter view Missing as select 3 as x")
         Return Text.Contains("All Queries Updated Successfully") AndAlso
-            Scalar("Shop", "select x from Existing") = 2 AndAlso Scalar("Shop", "select x from Missing") = 3
+            Scalar("Shop", "select x from Existing") = "two" AndAlso Scalar("Shop", "select x from Missing") = 3
     End Function
 
     Private Function QueriesError() As Boolean
