@@ -44,7 +44,7 @@ Public Class RunQuery
                 WriteToTextFile(AppPath & "\QueryLog" & Format(Today, "ddMMyy") & ".txt", "Server Name=" & SprDbList.ActiveSheet.Cells(I, 0).Text)
                 WriteToTextFile(AppPath & "\QueryLog" & Format(Today, "ddMMyy") & ".txt", "DataBase=" & SprDbList.ActiveSheet.Cells(I, 1).Text)
                 Connetion(SprDbList.ActiveSheet.Cells(I, 0).Text, SprDbList.ActiveSheet.Cells(I, 1).Text)
-                UpdateQueries("Queries")
+                If Con.State = ConnectionState.Open Then UpdateQueries("Queries")
                 If Con.State = ConnectionState.Open Then
                     Con.Close()
                 End If
@@ -93,7 +93,7 @@ Public Class RunQuery
                             End If
                         Else
                             RegKey = Registry.CurrentUser.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo", True)
-                            OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt(CStr(1))))))
+                            If RegKey IsNot Nothing Then OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt(CStr(1))))))
                             RegKey = Registry.CurrentUser.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo\" & "Org" & 1, True)
                             If RegKey IsNot Nothing Then
                                 If Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), ""))))) <> "" Then
@@ -259,7 +259,7 @@ Public Class RunQuery
                 Dim NoOfFilesInRoot As Integer = Directory.GetFiles(QueryPath, "*.txt").Length
                 If NoOfFilesInRoot > 0 Then
                     Dim DirFiles As DirectoryInfo = New DirectoryInfo(QueryPath)
-                    Dim File() As FileInfo = DirFiles.GetFiles
+                    Dim File() As FileInfo = DirFiles.GetFiles("*.txt")
                     For Each FileName As FileInfo In File
                         Try
                             ExecuteCmd = New SqlCommand
@@ -315,7 +315,7 @@ j:
                     Dim NoOfFilesInRoot As Integer = Directory.GetFiles(qrypath, "*.txt").Length
                     If NoOfFilesInRoot > 0 Then
                         Dim DirFiles As DirectoryInfo = New DirectoryInfo(qrypath)
-                        Dim File() As FileInfo = DirFiles.GetFiles
+                        Dim File() As FileInfo = DirFiles.GetFiles("*.txt")
                         For Each FileName As FileInfo In File
                             Try
                                 ExecuteCmd = New SqlCommand
@@ -444,6 +444,7 @@ k:
             Orgstring = "select Db from sysorgdata"
             Da = New SqlDataAdapter(Orgstring, orgDbCon)
             Da.Fill(OrgDs)
+            orgDbCon.Close()
             SprDbList.ActiveSheet.Rows.Count = OrgDs.Tables(0).Rows.Count
             For I = 0 To (OrgDs.Tables(0).Rows.Count - 1)
                 SprDbList.ActiveSheet.Cells(I, 0).Text = Server
