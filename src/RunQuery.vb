@@ -185,45 +185,40 @@ Public Class RunQuery
         End Try
     End Sub
     Private Sub Exe_GetLoginInfoFromXml(ByVal ExeRegSettingPath As String)
+        Dim Ds As DataSet
+        Dim I As Integer
         Try
+            Ds = New DataSet
+            Dim XmlSettings As New XmlReaderSettings
+            XmlSettings.DtdProcessing = DtdProcessing.Ignore
+            XmlSettings.XmlResolver = Nothing
+            Using Reader As XmlReader = XmlReader.Create(ExeRegSettingPath, XmlSettings)
+                Ds.ReadXml(Reader, XmlReadMode.Auto)
+            End Using
+            If Ds.Tables.Count > 0 Then
+                For I = 0 To Ds.Tables.Count - 1
 
-            Dim Ds As DataSet
-            Dim I As Integer
-            Try
-                Ds = New DataSet
-                Dim XmlSettings As New XmlReaderSettings
-                XmlSettings.DtdProcessing = DtdProcessing.Ignore
-                XmlSettings.XmlResolver = Nothing
-                Using Reader As XmlReader = XmlReader.Create(ExeRegSettingPath, XmlSettings)
-                    Ds.ReadXml(Reader, XmlReadMode.Auto)
-                End Using
-                If Ds.Tables.Count > 0 Then
-                    For I = 0 To Ds.Tables.Count - 1
-
-                        If Ds.Tables(I).Rows.Count > 0 Then
-                            If Ds.Tables(I).Columns.Contains("Server") = True Then
-                                If IsDBNull(Ds.Tables(I).Rows(0)("Server")) = False Then
-                                    ServerIp = Me.Decrypt((Ds.Tables(I).Rows(0)("Server")))
-                                End If
-                            End If
-                            If Ds.Tables(I).Columns.Contains("Database") = True Then
-                                If IsDBNull(Ds.Tables(I).Rows(0)("Database")) = False Then
-                                    Database = Me.Decrypt(Ds.Tables(I).Rows(0)("Database"))
-                                End If
-                            End If
-                            If Ds.Tables(I).Columns.Contains("NoOforg") = True Then
-                                If IsDBNull(Ds.Tables(I).Rows(0)("NoOforg")) = False Then
-                                    OrgCount = Me.Decrypt(Ds.Tables(I).Rows(0)("NoOforg"))
-                                End If
+                    If Ds.Tables(I).Rows.Count > 0 Then
+                        If Ds.Tables(I).Columns.Contains("Server") = True Then
+                            If IsDBNull(Ds.Tables(I).Rows(0)("Server")) = False Then
+                                ServerIp = Me.Decrypt(Ds.Tables(I).Rows(0)("Server"))
                             End If
                         End If
-                    Next
-                End If
-            Catch ex As Exception
-                MsgBox(ex.Message)
-            Finally
-            End Try
-        Finally
+                        If Ds.Tables(I).Columns.Contains("Database") = True Then
+                            If IsDBNull(Ds.Tables(I).Rows(0)("Database")) = False Then
+                                Database = Me.Decrypt(Ds.Tables(I).Rows(0)("Database"))
+                            End If
+                        End If
+                        If Ds.Tables(I).Columns.Contains("NoOforg") = True Then
+                            If IsDBNull(Ds.Tables(I).Rows(0)("NoOforg")) = False Then
+                                OrgCount = Me.Decrypt(Ds.Tables(I).Rows(0)("NoOforg"))
+                            End If
+                        End If
+                    End If
+                Next
+            End If
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
