@@ -68,14 +68,14 @@ Public Class RunQuery
                 RegKey = Registry.CurrentUser.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo", True)
                 If RegKey Is Nothing Then
                     RegKey = Registry.LocalMachine.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo", True)
-                    OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt(CStr(1))))))
-                    If Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt(CStr(1))))) = 1 Then  'Check wheather the one organization or more
-                        Enc_ServerIp = RegKey.GetValue((Me.Encrypt("Server")))
+                    OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt("1")))))
+                    If Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt("1")))) = 1 Then  'Check wheather the one organization or more
+                        Enc_ServerIp = RegKey.GetValue(Me.Encrypt("Server"))
                         Enc_Database = RegKey.GetValue(Me.Encrypt("Database"))
                         If Not (Enc_ServerIp = "") And Not (Enc_Database = "") Then
 
-                            ServerIp = (Me.Decrypt(Enc_ServerIp))
-                            Database = (Me.Decrypt(Enc_Database))
+                            ServerIp = Me.Decrypt(Enc_ServerIp)
+                            Database = Me.Decrypt(Enc_Database)
 
 
                         Else
@@ -84,21 +84,21 @@ Public Class RunQuery
                         End If
                     Else
                         RegKey = Registry.LocalMachine.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo", True)
-                        OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt(CStr(1))))))
+                        OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt("1")))))
                         RegKey = Registry.LocalMachine.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo\" & "Org" & 1, True)
                         If RegKey IsNot Nothing Then
-                            If Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), ""))))) <> "" Then
-                                ServerIp = Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), "")))))
-                                Database = Trim(CStr(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), "")))))
+                            If Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), "")))) <> "" Then
+                                ServerIp = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), ""))))
+                                Database = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), ""))))
                             End If
                         Else
                             RegKey = Registry.CurrentUser.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo", True)
-                            If RegKey IsNot Nothing Then OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt(CStr(1))))))
+                            If RegKey IsNot Nothing Then OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt("1")))))
                             RegKey = Registry.CurrentUser.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo\" & "Org" & 1, True)
                             If RegKey IsNot Nothing Then
-                                If Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), ""))))) <> "" Then
-                                    ServerIp = Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), "")))))
-                                    Database = Trim(CStr(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), "")))))
+                                If Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), "")))) <> "" Then
+                                    ServerIp = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), ""))))
+                                    Database = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), ""))))
                                 End If
                             End If
                         End If
@@ -109,17 +109,17 @@ Public Class RunQuery
 
                     If RegKey Is Nothing Then
                         RegKey = Registry.CurrentUser.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo", True)
-                        OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt(CStr(1))))))
+                        OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt("1")))))
                         If RegKey IsNot Nothing Then
-                            If Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), ""))))) <> "" Then
-                                ServerIp = Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), "")))))
-                                Database = Trim(CStr(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), "")))))
+                            If Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), "")))) <> "" Then
+                                ServerIp = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), ""))))
+                                Database = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), ""))))
                             Else
                                 RegKey = Registry.LocalMachine.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo", True)
                                 If RegKey IsNot Nothing Then
-                                    If Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), ""))))) <> "" Then
-                                        ServerIp = Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), "")))))
-                                        Database = Trim(CStr(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), "")))))
+                                    If Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), "")))) <> "" Then
+                                        ServerIp = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), ""))))
+                                        Database = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), ""))))
                                     Else
                                         If File.Exists(Mid(Environment.GetEnvironmentVariable("SystemRoot"), 1, InStr(Environment.GetEnvironmentVariable("SystemRoot"), "\")) & "Ws_RegSettings.Xml") Then
                                             Respath_Xml = Mid(Environment.GetEnvironmentVariable("SystemRoot"), 1, InStr(Environment.GetEnvironmentVariable("SystemRoot"), "\")) & "Ws_RegSettings.Xml"
@@ -134,27 +134,27 @@ Public Class RunQuery
                         Else
                             RegKey = Registry.LocalMachine.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo", True)
                             If RegKey IsNot Nothing Then
-                                If Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), ""))))) <> "" Then
-                                    ServerIp = Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), "")))))
-                                    Database = Trim(CStr(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), "")))))
+                                If Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), "")))) <> "" Then
+                                    ServerIp = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), ""))))
+                                    Database = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), ""))))
                                 End If
                             End If
                         End If
                     Else
                         RegKey = Registry.CurrentUser.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo", True)
-                        OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt(CStr(1))))))
+                        OrgCount = CShort(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("NoofOrg"), Encrypt("1")))))
                         RegKey = Registry.CurrentUser.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo\" & "Org" & 1, True)
                         If RegKey IsNot Nothing Then
-                            If Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), ""))))) <> "" Then
-                                ServerIp = Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), "")))))
-                                Database = Trim(CStr(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), "")))))
+                            If Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), "")))) <> "" Then
+                                ServerIp = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), ""))))
+                                Database = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), ""))))
                             End If
                         Else
                             RegKey = Registry.LocalMachine.OpenSubKey("Software\Fennoren\DShopaid\LoginInfo\" & "Org" & 1, True)
                             If RegKey IsNot Nothing Then
-                                If Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), ""))))) <> "" Then
-                                    ServerIp = Trim(CStr(Decrypt(CStr(RegKey.GetValue((Me.Encrypt("Server")), "")))))
-                                    Database = Trim(CStr(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), "")))))
+                                If Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), "")))) <> "" Then
+                                    ServerIp = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Server"), ""))))
+                                    Database = Trim(Decrypt(CStr(RegKey.GetValue(Me.Encrypt("Database"), ""))))
                                 End If
                             End If
                         End If
@@ -415,7 +415,7 @@ k:
     Public Function CopyTo_TargetFolder()
         Dim DestiNationPath As String = ""
         Try
-            DestiNationPath = (Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop))
+            DestiNationPath = Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)
             If File.Exists(DestiNationPath & "\QueryLog" & Format(Today, "ddMMyy") & ".txt") Then
                 File.Delete(DestiNationPath & "\QueryLog" & Format(Today, "ddMMyy") & ".txt")
             End If
