@@ -412,7 +412,7 @@ k:
 
     End Sub
 
-    Public Function CopyTo_TargetFolder()
+    Public Sub CopyTo_TargetFolder()
         Dim DestiNationPath As String = ""
         Try
             DestiNationPath = Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)
@@ -424,7 +424,7 @@ k:
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Save Error Log", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Try
-    End Function
+    End Sub
 
     Public Sub GetOrgDatabase(ByVal Server As String, ByVal Username As String, ByVal Password As String)
         Dim I As Integer = 0
