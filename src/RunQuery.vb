@@ -304,8 +304,7 @@ j:
 
 
             Dim Dir() As String = Directory.GetDirectories(QueryPath)
-            For Each I As String In Dir
-                qrypath = I
+            For Each qrypath In Dir
                 If IO.Directory.Exists(qrypath) Then
                     Dim NoOfFilesInRoot As Integer = Directory.GetFiles(qrypath, "*.txt").Length
                     If NoOfFilesInRoot > 0 Then
