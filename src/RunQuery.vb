@@ -43,7 +43,7 @@ Public Class RunQuery
                 WriteToTextFile(AppPath & "\QueryLog" & Format(Today, "ddMMyy") & ".txt", "")
                 WriteToTextFile(AppPath & "\QueryLog" & Format(Today, "ddMMyy") & ".txt", "Server Name=" & SprDbList.ActiveSheet.Cells(I, 0).Text)
                 WriteToTextFile(AppPath & "\QueryLog" & Format(Today, "ddMMyy") & ".txt", "DataBase=" & SprDbList.ActiveSheet.Cells(I, 1).Text)
-                Connetion(SprDbList.ActiveSheet.Cells(I, 0).Text, SprDbList.ActiveSheet.Cells(I, 1).Text)
+                OpenConnection(SprDbList.ActiveSheet.Cells(I, 0).Text, SprDbList.ActiveSheet.Cells(I, 1).Text)
                 If Con.State = ConnectionState.Open Then UpdateQueries("Queries")
                 If Con.State = ConnectionState.Open Then
                     Con.Close()
@@ -368,7 +368,7 @@ k:
 
         End Try
     End Sub
-    Public Sub Connetion(ByVal Serverip As String, ByVal Database As String)
+    Public Sub OpenConnection(ByVal Serverip As String, ByVal Database As String)
 
         Try
             Dim ConBuilder As New SqlConnectionStringBuilder

@@ -123,7 +123,7 @@ Module Tests
             File.WriteAllText(Path.Combine(Queries, Files(I)), Files(I + 1))
         Next
         Field("AppPath").SetValue(Form, Home)
-        Form.Connetion(Server, "Shop")
+        Form.OpenConnection(Server, "Shop")
         Form.UpdateQueries("Queries")
         Return File.ReadAllText(Log)
     End Function
